@@ -291,22 +291,21 @@ All_Done:
             ElseIf aByte(0) = &H44 And aByte(1) = &H44 And aByte(2) = &H53 Then 'is dds and has mipmaps
                 If BitConverter.ToInt16(aByte, &H1C) > 1 Then
                     ' Clearing bit &H20000 in the header flags at offset 8, together with setting
-                    ' the count at &H1C to 1, marks the DDS as having no mipmap count.
+                    ' the count at &H1C to 1, marks the DDS as having no mipmap count. The header
+                    ' size at offset 4 stays 124.
                     CopyBytes(BitConverter.GetBytes(BitConverter.ToUInt32(aByte, 8) And &HFFFDFFFF), aByte, 0, 8, 4)
                     aByte(&H1C) = 1
-                    nMipmap_Length = BitConverter.ToInt32(aByte, 8) * BitConverter.ToInt32(aByte, &H10) * nMipmap_Length \ 8 + 128
-                    ' When the pixel format flag &H40 is set, the size scales by the bit count at
-                    ' offset 88 divided by 8. Otherwise it scales by the FourCC at &H54.
+                    nMipmap_Length = BitConverter.ToInt32(aByte, &HC) * BitConverter.ToInt32(aByte, &H10)
+                    ' The base image is the height at &HC times the width at &H10. When the pixel
+                    ' format flag &H40 is set, it scales by the bit count at offset 88 divided by 8.
+                    ' Otherwise DXT1 holds half a byte per pixel and the other FourCCs one byte.
                     If (BitConverter.ToInt32(aByte, &H50) And &H40) > 0 Then
                         nMipmap_Length = nMipmap_Length * (BitConverter.ToInt32(aByte, 88) \ 8)
                     ElseIf GetStringFromBytes(aByte, &H54, 4).Equals("DXT1", StringComparison.OrdinalIgnoreCase) Then
-                        nMipmap_Length = nMipmap_Length \ 4
-                    Else
                         nMipmap_Length = nMipmap_Length \ 2
                     End If
                     ' The 128 bytes are the 4-byte "DDS " magic plus the 124-byte header.
                     nFile_Length = nMipmap_Length + 128
-                    CopyBytes(BitConverter.GetBytes(nFile_Length), aByte, 0, 4, 4)
                     bOK = True
                 Else
                     bOK = False
@@ -411,6 +410,8 @@ All_Done:
                 If fs IsNot Nothing Then
                     If nOffset = 0 OrElse fs.Seek(nOffset, SeekOrigin.Begin) = nOffset Then
                         fs.Write(buffer, 0, nBytesToWrite)
+                        ' The file ends with the bytes written, so a shorter file loses its old tail.
+                        fs.SetLength(fs.Position)
                         Return (fs.Position > nOffset)
                     End If
                 End If

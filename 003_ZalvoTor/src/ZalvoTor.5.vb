@@ -20,21 +20,8 @@ Partial Public Class ZalvoTor
         ' Unchecking never warns but still refreshes the controls.
         If DirectCast(sender, CheckBox).Checked Then
 
-            If sender Is chkCustomAI_1 Then
-                sAI = CUSTOM_AI_1
-            ElseIf sender Is chkCustomAI_2 Then
-                sAI = CUSTOM_AI_2
-            ElseIf sender Is chkCustomAI_3 Then
-                sAI = CUSTOM_AI_3
-            ElseIf sender Is chkCustomAI_4 Then
-                sAI = CUSTOM_AI_4
-            ElseIf sender Is chkCustomAI_5 Then
-                sAI = CUSTOM_AI_5
-            Else
-                sAI = CUSTOM_AI_6
-            End If
-
-            sAI = sAI.Trim
+            ' HTAI_CESSNAS names the AI by the caption of its box, as AI_DUP does.
+            sAI = DirectCast(sender, CheckBox).Text.Trim
 
             For Each sAI_HTAI As String In asHTAICessnaAI
                 ' Candidate names are compared trimmed and case-insensitively. The issued list
@@ -236,14 +223,14 @@ Partial Public Class ZalvoTor
         Dim sPath As String
         For Each sCustomAI As String In asCustomAI
             ' Each category names a folder under the archive's AI folder. Every top-level folder
-            ' inside it is one aircraft.
-            sSubCategory = sFolder_Archive & "\AI\" & sCustomAI.Trim
+            ' inside its Aircraft folder is one aircraft, as SaveAI installs them.
+            sSubCategory = sFolder_Archive & "\AI\" & sCustomAI.Trim & "\Aircraft"
             ' A category is checked when its box is ticked, or when chkSaveAll is ticked
             ' regardless of the box.
             If (bEnable Or chkSaveAll.Checked) And FolderExists(sSubCategory, False) Then
                 For Each sPath In My.Computer.FileSystem.GetDirectories(sSubCategory, FileIO.SearchOption.SearchTopLevelOnly)
                     ' The aircraft folder name is taken from the last backslash onward. For
-                    ' example, "...\AI\Cat\Plane" becomes "\Plane", which is checked as
+                    ' example, "...\AI\Cat\Aircraft\Plane" becomes "\Plane", which is checked as
                     ' tbPath_AC.Text & "\Plane".
                     If FolderExists(tbPath_AC.Text & sPath.Substring((sPath.LastIndexOf("\"))), False) Then
                         bStatus = True

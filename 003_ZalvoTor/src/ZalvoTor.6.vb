@@ -280,10 +280,10 @@ Public Partial Class ZalvoTor
             CopyFolder(sFolder_Install & "\Update Checker", sFolder_bak & "\Update Checker", False)
             CopyFolder(sFolder_Install & "\Mipmap Manager", sFolder_bak & "\Mipmap Manager", False)
             CopyFolder(sFolder_Install & "\Tools", sFolder_bak & "\Tools", False)
-            CopyFileToFolder(sFolder_Install & "\CheckForUpdate.exe", sFolder_bak & "\CheckForUpdate.exe", False)
-            CopyFileToFolder(sFolder_Install & "\config.dat", sFolder_bak & "\config.dat", False)
-            CopyFileToFolder(sFolder_Install & "\KillMipmaps.exe", sFolder_bak & "\KillMipmaps.exe", False)
-            CopyFolder(sFolder_Install & "\Mipmap_Backup", sFolder_bak & "\Mipmap_Backup", False)
+            CopyFileToFolder(sFolder_Install & "\CheckForUpdate.exe", sFolder_bak, False)
+            CopyFileToFolder(sFolder_Install & "\config.dat", sFolder_bak, False)
+            CopyFileToFolder(sFolder_Install & "\KillMipmaps.exe", sFolder_bak, False)
+            CopyFolder(sFolder_Install & "\Mipmaps Backup", sFolder_bak & "\Mipmaps Backup", False)
             CopyFiles(sFolder_Install, sFolder_bak, AIRPORT & "*.pdf", False)
             CopyFileToFolder(sFolder_Install & "\EULA.txt", sFolder_bak, False)
             CopyFolder(sFolder_Install & "\AI", sFolder_bak & "\AI", False)
@@ -297,7 +297,7 @@ Public Partial Class ZalvoTor
             DeleteFolder(sFolder_Install & "\Update Checker", False)
             DeleteFolder(sFolder_Install & "\Mipmap Manager", False)
             DeleteFolder(sFolder_Install & "\Tools", False)
-            DeleteFolder(sFolder_Install & "\Mipmap_Backup", False)
+            DeleteFolder(sFolder_Install & "\Mipmaps Backup", False)
             DeleteFile(sFolder_Install & "\CheckForUpdate.exe")
             DeleteFile(sFolder_Install & "\config.dat")
             DeleteFile(sFolder_Install & "\KillMipmaps.exe")
@@ -323,7 +323,7 @@ Public Partial Class ZalvoTor
         End If
 
         'Save traffic files, so they can win out-of-the-box files calling for landclass
-        CopyFiles(sFolder_bak & "\scenery", sFolder_Main_Scenery, "traffic*.bgl", False)
+        CopyFiles(sFolder_bak & "\" & GetLastPathElement(sFolder_Main) & "\scenery", sFolder_Main_Scenery, "traffic*.bgl", False)
 
         ProgressBar.IncProgressBar(1)
 

@@ -57,9 +57,8 @@ Partial Public Class ZalvoTor
                 InstallFilesInFolder(sFolder & "\texture", bInstall, bEnable, False)
             End If
 
-            ' sVer_BGL holds the tag of the last BGL enumerated above, not sVer_Install. With no
-            ' BGL files it is empty, so the FS9/FSX branch is taken.
-            If FolderExists(sFolder & "\PV2", False) And sVer_BGL.Equals(VER_Pv2) Then
+            ' A P3Dv2 install takes the PV2 subfolder; every other install its FS9 or FSX one.
+            If FolderExists(sFolder & "\PV2", False) And sVer.Equals(VER_Pv2) Then
                 InstallFilesInFolder(sFolder & "\PV2", bInstall, bEnable, False)
             Else
 
@@ -201,8 +200,8 @@ Partial Public Class ZalvoTor
                     If IO.Path.GetFileName(sFile).IndexOf("_" & sVer_Install) > 0 Then
                         CopyFileToFolder(sFile, sFolder_Main_Scenery, Not bEnable)
 
-                        ' Built from the AI folder name, not from the copied file's name.
-                        sPathBGL = sFolder_Main_Scenery & "\" & sBGL_Pv1
+                        ' The copied traffic file is the one left enabled or disabled.
+                        sPathBGL = sFolder_Main_Scenery & "\" & IO.Path.GetFileName(sFile)
                         If bEnable Then
                             If FileExists(sPathBGL & ".xxx", False) Then
                                 ReEnableFile(sPathBGL)
@@ -345,22 +344,21 @@ Partial Public Class ZalvoTor
 
                     sText = textReader.ReadLine.Trim
                     ' Lines with a "." are files; other non-empty lines are folders, of which only
-                    ' the first segment is deleted ("Tools\x" deletes sFolder_Archive & "Tools").
-                    ' sFolder_Archive must end with a separator.
+                    ' the first segment is deleted ("Tools\x" deletes sFolder_Archive & "\Tools").
                     If sText.Contains(".") Then
                         ' The list file and the installer are kept while reading; the list is
                         ' deleted after the reader is closed.
                         If Not sText.Equals("Contents.txt", StringComparison.OrdinalIgnoreCase) And Not sText.Equals("Installer.exe", StringComparison.OrdinalIgnoreCase) Then
-                            DeleteFile("" & sFolder_Archive & sText)
+                            DeleteFile("" & sFolder_Archive & "\" & sText)
                         End If
                     ElseIf sText <> "" Then
-                        DeleteFolder(sFolder_Archive & sText.Substring(0, (sText & "\").IndexOf("\")), False)
+                        DeleteFolder(sFolder_Archive & "\" & sText.Substring(0, (sText & "\").IndexOf("\")), False)
                     End If
                 End While
                 textReader.Close()
                 textReader.Dispose()
 
-                DeleteFile("" & sFolder_Archive & "Contents.txt")
+                DeleteFile("" & sFolder_Archive & "\Contents.txt")
             Catch ex As Exception
                 MsgBox("Unable to read file list (""Contents.txt"")" & " or to clear one or more temporary files." & ControlChars.CrLf & ControlChars.CrLf & _
                        ex.Message)
