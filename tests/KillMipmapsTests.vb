@@ -83,7 +83,7 @@ Public Class KillMipmapsTests
 
     <Fact>
     Public Sub AbortInTheProgressWindowStopsTheRun()
-        For n = 1 To 1000
+        For n = 1 To 2000
             File.Copy(Tex("gp_runway.bmp"), Tex("gp_copy" & n & ".bmp"))
         Next
         Dim tmr As New Timer With {.Interval = 50}
