@@ -7,6 +7,6 @@ cd "$(dirname "$0")/.."
 dotnet build ZalvoTor.slnx -nologo -v q
 out=tests/bin/Debug/net48
 log=$(mktemp)
-HOME=$(mktemp -d) MONO_IOMAP=all xvfb-run -a mono "$out/xunit.console.exe" "$out/Tests.dll" -parallel none -noappdomain "$@" | tee "$log"
+HOME=$(mktemp -d) MONO_IOMAP=all xvfb-run -a -s "-screen 0 1280x1024x24 -noreset" mono "$out/xunit.console.exe" "$out/Tests.dll" -parallel none -noappdomain "$@" | tee "$log"
 read -r total errors failed skipped < <(sed -n 's/.*Total: \([0-9]*\), Errors: \([0-9]*\), Failed: \([0-9]*\), Skipped: \([0-9]*\).*/\1 \2 \3 \4/p' "$log")
 echo "Tests: $((total - errors - failed - skipped)) passed, $((errors + failed)) failed, $skipped skipped"
