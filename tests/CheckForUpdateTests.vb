@@ -59,6 +59,10 @@ Public Class CheckForUpdateTests
         Using server As New UpdateServer("100|CYYJ_101.zip|Same release.")
             Assert.True(Check(server.Url).Has("The most recent release of CYYJ is installed"))
         End Using
+        ' Releases compare as numbers: 99 is older than the installed 100.
+        Using server As New UpdateServer("99|CYYJ_101.zip|Older release.")
+            Assert.True(Check(server.Url, Function(s) DialogResult.No).Has("The most recent release of CYYJ is installed"))
+        End Using
         Using server As New UpdateServer("")
             Assert.True(Check(server.Url).Has("No updates for CYYJ are available."))
         End Using
@@ -76,6 +80,18 @@ Public Class CheckForUpdateTests
             Assert.Equal(1, dlg.Seen.Count)
         End Using
         Assert.False(File.Exists(Path.Combine(Here, "CYYJ_101.zip")))
+
+        ' A full https address is downloaded as it is given.
+        Using server As New UpdateServer()
+            Dim sZip = "https://127.0.0.1:" & server.Port & "/CYYJ_101.zip"
+            File.WriteAllText(Path.Combine(server.Folder, "Update.dat"), "101|" & sZip & "|Secure.")
+            Dim sUrl As String = ""
+            Check(server.Url, Function(s)
+                                  sUrl = Convert.ToString(Field(Global.CheckForUpdate.My.MyProject.Forms.CheckForUpdate, "urlUpdate"))
+                                  Return DialogResult.No
+                              End Function)
+            Assert.Equal(sZip, sUrl)
+        End Using
     End Sub
 
     <Fact>
@@ -87,6 +103,40 @@ Public Class CheckForUpdateTests
             Assert.Equal(3, Text.RegularExpressions.Regex.Matches(server.Log.ToString(), "GET /broken.zip").Count)
         End Using
         Assert.False(File.Exists(Path.Combine(Here, "CYYJ_101.zip")))
+    End Sub
+
+    ''' <summary>The update check's non-modal box, in each program's own copy.</summary>
+    <Fact>
+    Public Sub ASecondPendingMessageReplacesTheFirstAndOpensOnce()
+        For Each tBox In {GetType(Global.CheckForUpdate.MessageBox_NonModal), GetType(Global.ZalvoTor.MessageBox_NonModal)}
+            tBox.GetMethod("MsgBox_NonModal").Invoke(Nothing, {"First", 50, 5000, False})
+            tBox.GetMethod("MsgBox_NonModal").Invoke(Nothing, {"Second", 50, 5000, False})
+            Dim boxes As New HashSet(Of Form)
+            Dim texts As New List(Of String)
+            Pump(Function()
+                     For Each box In Application.OpenForms.Cast(Of Form)().Where(Function(f) f.GetType() Is tBox)
+                         If boxes.Add(box) Then texts.Add(box.Controls("lblMsg").Text)
+                     Next
+                     Return False
+                 End Function, 1)
+            tBox.GetMethod("CloseMsgBox").Invoke(Nothing, Nothing)
+            Assert.Equal({"Second"}, texts)
+        Next
+    End Sub
+
+    ''' <summary>The update check's progress bar, in each program's own copy.</summary>
+    <Fact>
+    Public Sub LoweringTheProgressMaximumLowersTheValueWithIt()
+        For Each tBar In {GetType(Global.CheckForUpdate.ProgressBar), GetType(Global.ZalvoTor.ProgressBar)}
+            Dim pb = Activator.CreateInstance(tBar, True)
+            CallMember(pb, "NewProgressBar", 10L, "Working", ProgressBarStyle.Continuous)
+            CallMember(pb, "UpdateProgressBar", -1L, 8L, "")
+            CallMember(pb, "UpdateProgressBar", 5L, -1L, "")
+            Assert.Equal(5, CType(CType(Field(pb, "frmProgressBar"), Form).Controls("pbPB"), ProgressBar).Value)
+            CallMember(pb, "CloseProgressBar")
+        Next
+        Global.CheckForUpdate.My.MyProject.Forms.CheckForUpdate = Nothing
+        Global.ZalvoTor.My.MyProject.Forms.CheckForUpdate = Nothing
     End Sub
 
 End Class

@@ -75,6 +75,13 @@ Public Class InstallerTests
             Assert.Equal("Float Planes (Harbour)", run.Form.chkCustomAI_3.Text)
             Assert.True(run.Form.gbLights.Visible)
             Assert.Empty(run.Dialogs.Seen)
+
+            ' A new layout, as on a resize, keeps the user's scenery library choices.
+            run.Form.chkSL_Update.Checked = False
+            run.Form.tbSL_Name.Text = "My CYYJ"
+            run.Form.Width += 40
+            Assert.False(run.Form.chkSL_Update.Checked)
+            Assert.Equal("My CYYJ", run.Form.tbSL_Name.Text)
         End Using
     End Sub
 
@@ -281,6 +288,16 @@ Public Class InstallerTests
             SetField(f, "sFolder_OptionalScenery", sInstall & "\Optional Scenery")
             SetField(f, "sFolder_SWS", sInstall & "\SWS")
             CallMember(f, "InitializeFolder")
+
+            ' A moved folder's subfolders keep their own names.
+            For Each sName In {"a", "b"}
+                Directory.CreateDirectory(Path.Combine(sInstall, "Old", sName))
+                File.WriteAllText(Path.Combine(sInstall, "Old", sName, sName & ".txt"), sName)
+            Next
+            Directory.CreateDirectory(Path.Combine(sInstall, "New"))
+            CallMember(f, "MoveFolder", sInstall & "\Old", sInstall & "\New")
+            Assert.Equal("a", File.ReadAllText(Path.Combine(sInstall, "New", "a", "a.txt")))
+            Assert.Equal("b", File.ReadAllText(Path.Combine(sInstall, "New", "b", "b.txt")))
         End Using
 
         Assert.Equal("mipmapped", File.ReadAllText(Path.Combine(sBak, "Mipmaps Backup", "gp_runway.bmp")))
@@ -389,6 +406,14 @@ Public Class InstallerTests
             Assert.Equal(1, CallMember(run.Form, "SceneryLibrary", sInstall & "\CYYJ", True, "CYYJ 1.0", False, True))
             Assert.Contains("[Area.003]" & vbCrLf & "Title=CYYJ 1.0" & vbCrLf & "Local=Addon Scenery\CYYJ 1.0\CYYJ" & vbCrLf &
                             "Active=TRUE" & vbCrLf & "Required=FALSE" & vbCrLf & "Layer=3", File.ReadAllText(sCfg))
+
+            ' A Unicode library stays Unicode, and a sibling folder whose name begins the same stays.
+            File.WriteAllText(sCfg, File.ReadAllText(sCfg) & vbCrLf & "[Area.009]" & vbCrLf & "Title=CYYJ Night" & vbCrLf &
+                              "Local=Addon Scenery\CYYJ 1.0 Night" & vbCrLf & "Layer=9" & vbCrLf, Text.Encoding.Unicode)
+            Assert.Equal(1, CallMember(run.Form, "SceneryLibrary", sInstall, False, "", True, False))
+            Assert.DoesNotContain("Title=CYYJ 1.0", File.ReadAllText(sCfg))
+            Assert.Contains("Local=Addon Scenery\CYYJ 1.0 Night", File.ReadAllText(sCfg))
+            Assert.Equal({&HFF, &HFE}, File.ReadAllBytes(sCfg).Take(2).Select(Function(b) CInt(b)))
         End Using
     End Sub
 
@@ -452,7 +477,8 @@ Public Class InstallerTests
 
     <Fact>
     Public Sub TheInstallersCheckIsSilentWithoutUpdatesAndReportsABadControlFile()
-        For Each t In {(Update:="", Said:=""), (Update:="not a control file", Said:="The update control file is invalid.")}
+        For Each t In {(Update:="", Said:=""), (Update:="99|CYYJ_101.zip|Older release.", Said:=""),
+                       (Update:="not a control file", Said:="The update control file is invalid.")}
             Using run As New InstallerRun(sUpdate:=t.Update)
                 run.Form.Show()
                 Pump(Function() run.Server.Log.ToString().Contains("GET /Update.dat"), 10)

@@ -21,6 +21,7 @@ Public Class KillMipmapsTests
         dialogs.Dispose()
         Remove(Path.Combine(Here, "CYYJ"))
         Remove(Path.Combine(Here, "Mipmaps Backup"))
+        Remove(Path.Combine(Here, "gp_root.bmp"))
     End Sub
 
     Private Function Tex(sName As String) As String
@@ -42,6 +43,8 @@ Public Class KillMipmapsTests
     <Fact>
     Public Sub GroundPolysLoseTheirMipmapsAfterABackup()
         Dim abRunway = File.ReadAllBytes(Tex("gp_runway.bmp"))
+        ' A texture may also lie in the program's folder itself.
+        File.Copy(Tex("gp_runway.bmp"), Path.Combine(Here, "gp_root.bmp"))
         form.Show()
         form.chkGPs.Checked = True
         form.btnGo.PerformClick()
@@ -53,6 +56,8 @@ Public Class KillMipmapsTests
         Assert.Equal(468L, New FileInfo(Tex("bldg_hangar.dds")).Length)
         Assert.Equal(abRunway, File.ReadAllBytes(Path.Combine(Here, "Mipmaps Backup", "CYYJ", "texture", "gp_runway.bmp")))
         Assert.False(File.Exists(Path.Combine(Here, "Mipmaps Backup", "CYYJ", "texture", "gp_lines.bmp")))
+        Assert.Equal(256L, New FileInfo(Path.Combine(Here, "gp_root.bmp")).Length)
+        Assert.Equal(abRunway, File.ReadAllBytes(Path.Combine(Here, "Mipmaps Backup", "gp_root.bmp")))
         Pump(Function() Box() Is Nothing, 6)
         Assert.Null(Box())
     End Sub
@@ -100,6 +105,31 @@ Public Class KillMipmapsTests
         Dim lengths = Directory.GetFiles(sTexture, "gp_copy*").Select(Function(s) New FileInfo(s).Length).ToList()
         Assert.Contains(256L, lengths)
         Assert.Contains(312L, lengths)
+    End Sub
+
+    ''' <summary>
+    ''' A negative maximum opens the progress window as a marquee, which the slot's timer advances
+    ''' one step a tick, with or without the delay and on either slot.
+    ''' </summary>
+    <Fact>
+    Public Sub AMarqueeProgressWindowAdvancesOneStepATick()
+        For Each t In {(Open:=New Action(Sub() Global.KillMipmaps.ProgressBar.NewProgressBar_1(-1, "Waiting", "", ProgressBarStyle.Marquee, False)), Timer:="tmrPB_1"),
+                       (Open:=New Action(Sub() Global.KillMipmaps.ProgressBar.NewProgressBar_1(-1, "Waiting", "", ProgressBarStyle.Marquee, True)), Timer:="tmrPB_1"),
+                       (Open:=New Action(Sub() Global.KillMipmaps.ProgressBar.NewProgressBar_2(-1, "Waiting", "", ProgressBarStyle.Marquee, False)), Timer:="tmrPB_2")}
+            t.Open()
+            Dim bar As Global.KillMipmaps.ProgressBar = Nothing
+            Pump(Function()
+                     bar = Application.OpenForms.OfType(Of Global.KillMipmaps.ProgressBar)().FirstOrDefault()
+                     Return bar IsNot Nothing AndAlso bar.pbPB.Value >= 2
+                 End Function, 5)
+            Assert.InRange(bar.pbPB.Value, 2, 50)
+            Dim tmr = CType(Field(bar, t.Timer), Timer)
+            tmr.Stop()
+            Dim nValue = bar.pbPB.Value
+            CallMember(bar, "AutoIncrementPB", tmr, EventArgs.Empty)
+            Assert.Equal(nValue + 1, bar.pbPB.Value)
+            Global.KillMipmaps.ProgressBar.CloseProgressBars()
+        Next
     End Sub
 
     <Fact>

@@ -155,6 +155,13 @@ Public Class KillMipmaps
         EnableControls()
     End Sub
 
+    ''' <summary>
+    ''' ItemCheck comes before the item's check changes, so Go is set once the change is made.
+    ''' </summary>
+    Private Sub clbTextures_ItemCheck(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles clbTextures.ItemCheck
+        BeginInvoke(New MethodInvoker(AddressOf EnableControls))
+    End Sub
+
     Private Sub btnCheckAll_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnCheckAll.Click
         Dim nIndex As Integer
 
@@ -214,7 +221,7 @@ Public Class KillMipmaps
                             Or Path.GetDirectoryName(sTmp).EndsWith("\FSX", StringComparison.OrdinalIgnoreCase))) _
                             Then
                                 If Not Path.GetDirectoryName(sTmp).EndsWith("\texture", StringComparison.OrdinalIgnoreCase) Then
-                                    If Path.GetDirectoryName(Path.GetDirectoryName(sTmp)).EndsWith("\texture") Then
+                                    If Path.GetDirectoryName(Path.GetDirectoryName(sTmp)).EndsWith("\texture", StringComparison.OrdinalIgnoreCase) Then
                                         GoTo Kill_It
                                     End If
                                 End If
@@ -344,9 +351,9 @@ All_Done:
         sBackup = Application.StartupPath & "\Mipmaps Backup\"
 
         ' The backup mirrors the file's path relative to sBase under the backup folder. For
-        ' example, a file in sBase\a\b is copied into Mipmaps Backup\a\b. sBase must be a prefix
-        ' of sPath_File.
-        If CreateFolder(sBackup & Path.GetDirectoryName(sPath_File).Substring(sBase.Length + 1)) Then
+        ' example, a file in sBase\a\b is copied into Mipmaps Backup\a\b, and a file in sBase
+        ' itself into Mipmaps Backup. sBase must be a prefix of sPath_File.
+        If CreateFolder(sBackup & (Path.GetDirectoryName(sPath_File) & "\").Substring(sBase.Length + 1)) Then
             If CopyFile(sPath_File, sBackup & sPath_File.Substring(sBase.Length + 1), True) > 0 Then
                 Return True
             End If

@@ -109,20 +109,20 @@ Public Class ProgressBar
     End Sub
 
     ''' <summary>
-    ''' Called both as the delay tick and directly. The Nothing check prevents a second form, and
-    ''' the timer is then disposed so it fires only once.
+    ''' Called both as the delay tick and directly. The delay timer is disposed first so it fires
+    ''' only once, and the Nothing check prevents a second form.
     ''' </summary>
     Public Shared Sub CreateProgressBar_1(ByVal sender As Object, ByVal e As EventArgs)
-
-        If frmProgressBar_1 Is Nothing Then
-            frmProgressBar_1 = New ProgressBar
-            OpenPB(frmProgressBar_1, nPBMax_1, nPBValue_1, sPBInform_1, sPBOwner_1, pbStyle_1)
-        End If
 
         If Not tmrPB_1 Is Nothing Then
             tmrPB_1.Stop()
             tmrPB_1.Dispose()
             tmrPB_1 = Nothing
+        End If
+
+        If frmProgressBar_1 Is Nothing Then
+            frmProgressBar_1 = New ProgressBar
+            OpenPB(frmProgressBar_1, nPBMax_1, nPBValue_1, sPBInform_1, sPBOwner_1, pbStyle_1)
         End If
 
         System.Windows.Forms.Application.DoEvents()
@@ -131,15 +131,15 @@ Public Class ProgressBar
 
     Public Shared Sub CreateProgressBar_2(ByVal sender As Object, ByVal e As EventArgs)
 
-        If frmProgressBar_2 Is Nothing Then
-            frmProgressBar_2 = New ProgressBar
-            OpenPB(frmProgressBar_2, nPBMax_2, nPBValue_2, sPBInform_2, sPBOwner_2, pbStyle_2)
-        End If
-
         If Not tmrPB_2 Is Nothing Then
             tmrPB_2.Stop()
             tmrPB_2.Dispose()
             tmrPB_2 = Nothing
+        End If
+
+        If frmProgressBar_2 Is Nothing Then
+            frmProgressBar_2 = New ProgressBar
+            OpenPB(frmProgressBar_2, nPBMax_2, nPBValue_2, sPBInform_2, sPBOwner_2, pbStyle_2)
         End If
 
         System.Windows.Forms.Application.DoEvents()
@@ -338,12 +338,15 @@ Public Class ProgressBar
 
         Else '(Inform "marquee")
 
-            ' A negative nMax selects marquee mode with a fixed range of 0 to 50.
+            ' A negative nMax selects marquee mode with a fixed range of 0 to 50, advanced by a
+            ' new timer of the form's slot until the form closes.
             nMax = 50
 
-            AddHandler tmrPB_1.Tick, AddressOf pb.AutoIncrementPB
-            tmrPB_1.Interval = 100
-            tmrPB_1.Start()
+            Dim tmrPB As New Timer()
+            If pb Is frmProgressBar_1 Then tmrPB_1 = tmrPB Else tmrPB_2 = tmrPB
+            AddHandler tmrPB.Tick, AddressOf pb.AutoIncrementPB
+            tmrPB.Interval = 100
+            tmrPB.Start()
 
         End If
 
@@ -423,8 +426,6 @@ Public Class ProgressBar
         End If
 
         Application.DoEvents()
-
-        IncrementPB(frmProgressBar_1, 1)
 
     End Sub
 

@@ -155,15 +155,16 @@ Public Class CheckForUpdate
                         sFolder_Save = GetFileFolder(sFolder_Save)
                     End If
 
-                    'Compare the server's release number with the installed one
-                    If String.Compare(sUpdate(0), sRelease, StringComparison.InvariantCultureIgnoreCase) > 0 Then
+                    'Compare the server's release number with the installed one, as numbers
+                    If Val(sUpdate(0)) > Val(sRelease) Then
                         'Most recent release isn't installed
                         a_result = 0
                         '| Release  | Download URL | Release notes
                         If sUpdate.Count > 1 Then
                             'Download URL is in the update file
                             sURL = sUpdate(1).Trim
-                            If sURL.StartsWith("http://", StringComparison.OrdinalIgnoreCase) = False Then
+                            If sURL.StartsWith("http://", StringComparison.OrdinalIgnoreCase) = False And
+                               sURL.StartsWith("https://", StringComparison.OrdinalIgnoreCase) = False Then
                                 sURL = sServer & "/" & sURL
                             End If
                             If sURL.EndsWith(".zip") Then

@@ -43,7 +43,11 @@ Partial Public Class MessageBox_NonModal
     If nDelay = 0 Then nDelay = 10   ' set min. default sleep to 10 msec
 
     ' Message, close time and abort flag are shared fields read when the timer fires, so a second
-    ' call before that overwrites what the first call will show.
+    ' call before that overwrites what the first call will show, and its timer replaces the first.
+    If tmrMB IsNot Nothing Then
+      Call tmrMB.Stop()   ' turn off the pending MsgBox timer
+      Call tmrMB.Dispose()   ' destroy the pending MsgBox timer
+    End If
     tmrMB = New Timer
     AddHandler tmrMB.Tick, AddressOf OpenMsgBox_NonModal
     tmrMB.Interval = nDelay
@@ -97,6 +101,8 @@ Partial Public Class MessageBox_NonModal
 
     If nCloseAfter > 0 Then
       ' nCloseAfter is always greater than 0 when called from MsgBox_NonModal.
+      ' The handler is removed first so that it is attached once however many boxes open.
+      RemoveHandler tmrMessageBox.Tick, AddressOf CloseMessageBox
       AddHandler tmrMessageBox.Tick, AddressOf CloseMessageBox
       tmrMessageBox.Interval = nCloseAfter
       tmrMessageBox.Start()

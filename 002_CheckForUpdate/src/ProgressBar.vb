@@ -55,6 +55,8 @@ Friend Class ProgressBar
     If nMax <> -1 Then ' update maximum
       nPBMax = nMax
       If nPBMax > Integer.MaxValue Then nPBMax = Integer.MaxValue
+      ' A lower maximum also lowers a value above it.
+      If nPBValue > nPBMax Then nPBValue = nPBMax
     End If
 
     If nValue <> -1 Then ' update value

@@ -201,8 +201,8 @@ Friend Module Utilities
       Using zipArchive As ZipFile = New ZipFile()
         ' Only files directly in sFolder are added; subfolders are skipped.
         For Each sFileName In System.IO.Directory.GetFiles(sFolder)
-          ' AddFile keeps the file's directory path inside the archive.
-          zipArchive.AddFile(sFileName)
+          ' The files go to the archive's root, so they unzip straight into the target folder.
+          zipArchive.AddFile(sFileName, "")
         Next
         zipArchive.Save(sFile_Compressed)
       End Using

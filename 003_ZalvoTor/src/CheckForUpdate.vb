@@ -146,14 +146,15 @@ Public Class CheckForUpdate
                             sFolder_Save = GetFileFolder(sFolder_Save)
                         End If
 
-                        If String.Compare(sUpdate(0), ZalvoTor.RELEASE, StringComparison.InvariantCultureIgnoreCase) > 0 Then
+                        If Val(sUpdate(0)) > Val(ZalvoTor.RELEASE) Then
 
                             Dim nTemp As MsgBoxResult = 0
 
                             If sUpdate.Count() > 1 Then
 
                                 sURL = sUpdate(1).Trim
-                                If Not sURL.StartsWith("http://", StringComparison.OrdinalIgnoreCase) Then
+                                If Not sURL.StartsWith("http://", StringComparison.OrdinalIgnoreCase) And
+                                   Not sURL.StartsWith("https://", StringComparison.OrdinalIgnoreCase) Then
                                     sURL = ZalvoTor.SERVER & "/" & sURL
                                 End If
 
@@ -209,6 +210,10 @@ Public Class CheckForUpdate
 
                 If Not e.Error.Message.Contains("404") Then
                     sProgLoc = sProblem & e.Error.Message
+                Else
+                    ' No update is published: the check ends without a message.
+                    MessageBox_NonModal.CloseMsgBox()
+                    Me.Close()
                 End If
             End If
 

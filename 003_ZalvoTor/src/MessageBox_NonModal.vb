@@ -30,6 +30,11 @@ Partial Public Class MessageBox_NonModal
         ' A Windows Forms Timer needs an interval of at least 1 ms, so a zero delay becomes 10 ms.
         If nDelay = 0 Then nDelay = 10
 
+        ' The timer of a message still pending is replaced along with its message.
+        If IsNothing(tmrMB) = False Then
+            tmrMB.Stop()
+            tmrMB.Dispose()
+        End If
         tmrMB = New Timer
         AddHandler tmrMB.Tick, AddressOf OpenMsgBox_NonModal
         tmrMB.Interval = nDelay
@@ -61,6 +66,8 @@ Partial Public Class MessageBox_NonModal
 
         If nCloseAfter > 0 Then
             ' start the timer to close the form after a short delay
+            ' Removed first, so the shared timer holds the handler once.
+            RemoveHandler tmrMessageBox.Tick, AddressOf CloseMessageBox
             AddHandler tmrMessageBox.Tick, AddressOf CloseMessageBox
             tmrMessageBox.Interval = nCloseAfter
             tmrMessageBox.Start()

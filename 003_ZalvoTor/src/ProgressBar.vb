@@ -37,6 +37,7 @@ Public Class ProgressBar
         If nMax <> -1 Then
             nPBMax = nMax
             If nPBMax > Integer.MaxValue Then nPBMax = Integer.MaxValue
+            If nPBValue > nPBMax Then nPBValue = nPBMax
         End If
         If nValue <> -1 Then
             nPBValue = nValue

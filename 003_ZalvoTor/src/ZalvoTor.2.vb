@@ -75,7 +75,7 @@ Partial Public Class ZalvoTor
                 End If
 
                 If sCONFIG.StartsWith("STATIC_AC_0", StringComparison.OrdinalIgnoreCase) Then
-                    STATIC_AC_0 = GetInstallerItem(sCONFIG, chkStaticAC_1)
+                    STATIC_AC_0 = GetInstallerItem(sCONFIG)
                 End If
                 If sCONFIG.StartsWith("STATIC_AC_1", StringComparison.OrdinalIgnoreCase) Then
                     STATIC_AC_1 = GetInstallerItem(sCONFIG, chkStaticAC_1)
@@ -383,10 +383,12 @@ Partial Public Class ZalvoTor
         lblVIVA_Version.Visible = False
         gbVIVA_Version.Visible = False
 
-        ' Both are reset on every pass, so a resize puts back the tick and the name even after the
-        ' user has changed them.
-        chkSL_Update.Checked = True
-        tbSL_Name.Text = ADDON_NAME
+        ' Both are reset only when the panel is initialized, so a resize keeps the user's tick and
+        ' name.
+        If bInitialize Then
+            chkSL_Update.Checked = True
+            tbSL_Name.Text = ADDON_NAME
+        End If
         chkSL_Update.Location = New Point(nColumn, nY)
         lblSL_Name.Location = New Point((ClientSize.Width - lblSL_Name.Width - tbSL_Name.Width) \ 2, nY + 2)
         tbSL_Name.Location = New Point(lblSL_Name.Location.X + lblSL_Name.Width, nY - 2)

@@ -203,13 +203,13 @@ Partial Public Class ZalvoTor
         nL1 = -1
       Else
         nR = 0
-        For i = 0 To nW.Count \ 2
+        For i = 0 To (nW.Count + 1) \ 2 - 1
           nR += nW(i) + SPACING_CHK
         Next
         nL = (Me.ClientSize.Width - nR + SPACING_CHK) \ 2
 
         nR = 0
-        ' After the first loop, i is nW.Count \ 2 + 1, so this loop resumes there and sums only
+        ' After the first loop, i is (nW.Count + 1) \ 2, so this loop resumes there and sums only
         ' the widths of the remaining boxes for the second row.
         For i = i To nW.Count - 1
           nR += nW(i) + SPACING_CHK

@@ -127,6 +127,7 @@ Partial Public Class ZalvoTor
                     End If
                 End If
             Catch UnauthorizedAccessException As UnauthorizedAccessException
+                Cursor = Cursors.Arrow
                 MsgBox("You are not authorized to access this folder")
             End Try
         End If
@@ -138,7 +139,9 @@ Partial Public Class ZalvoTor
         Dim bNew As Boolean
         Dim sFile As String
         Dim sMsg As String
-        Dim sFile_Last As String = ""
+        ' Nothing, not "", so that a copy found in the picked folder itself (relative name "")
+        ' counts too.
+        Dim sFile_Last As String = Nothing
 
         bNew = Not rbNew.Checked
         sFile = tbPath_Install.Text
@@ -167,6 +170,9 @@ Partial Public Class ZalvoTor
                                                      tbPath_Install.Text, FileIO.SearchOption.SearchAllSubDirectories, sKeyFile & "*.bgl")
                                 sFile = PathToKeyFileFolder(file, sKeyFile, sTopFolder)
                                 If sFile <> "" Then
+                                    ' A picked folder inside the copy, such as its top or scenery
+                                    ' folder, is taken as the copy's own folder.
+                                    If sFile.Length < tbPath_Install.Text.Length Then tbPath_Install.Text = sFile
                                     sFile = sFile.Substring(tbPath_Install.Text.Length)
                                     If Not sFile.Equals(sFile_Last) Then
                                         nFound += 1
@@ -218,6 +224,7 @@ Partial Public Class ZalvoTor
                         End If
                         Cursor = Cursors.Arrow
                     Catch UnauthorizedAccessException As UnauthorizedAccessException
+                        Cursor = Cursors.Arrow
                         MsgBox("You are not authorized to access this folder")
                     End Try
                 End If
@@ -591,6 +598,8 @@ Partial Public Class ZalvoTor
             CheckCurrentStatus()
             SetVer()
             ConfigurePanel(True)
+            ' As in CheckCurrentStatus, a failed or declined search leaves no version.
+            If tbPath_Install.Text = "" Then sVer = ""
             EnableControls()
         End If
     End Sub

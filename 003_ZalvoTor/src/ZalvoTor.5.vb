@@ -538,7 +538,9 @@ Partial Public Class ZalvoTor
         sMsg = sMsg & "."
 
         If chkCustomAI_1.Checked Or chkCustomAI_2.Checked Or chkCustomAI_3.Checked Or _
-           chkStaticAC_1.Checked Or chkStaticAC_2.Checked Or chkStaticAC_3.Checked Or chkStaticAC_4.Checked Or chkStaticAC_5.Checked Then
+           chkCustomAI_4.Checked Or chkCustomAI_5.Checked Or chkCustomAI_6.Checked Or _
+           chkStaticAC_1.Checked Or chkStaticAC_2.Checked Or chkStaticAC_3.Checked Or chkStaticAC_4.Checked Or chkStaticAC_5.Checked Or _
+           chkStaticAC_6.Checked Then
             sMsg = sMsg & vbCrLf & vbCrLf & "As well, one or more categories of static aircraft, AI aircraft and/or AI traffic files are to be installed."
         End If
 

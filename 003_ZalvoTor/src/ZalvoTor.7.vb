@@ -470,10 +470,10 @@ Partial Public Class ZalvoTor
                     nArea_Max = Math.Max(nArea_Max, CInt(Val(sLine.Substring(6))))
                 ElseIf sLine.TrimStart.StartsWith("Local", StringComparison.OrdinalIgnoreCase) Then
                     sValue = GetStringValue(sLine, False)
-                    ' Matching is by prefix, either on the value as written or after prefixing
-                    ' sPath_FS. Relative Local entries therefore match, and so does any entry
-                    ' whose path begins with sLocal.
-                    If sValue.StartsWith(sLocal, StringComparison.OrdinalIgnoreCase) OrElse (sPath_FS & "\" & sValue).StartsWith(sLocal, StringComparison.OrdinalIgnoreCase) Then
+                    ' Matching is by folder, either on the value as written or after prefixing
+                    ' sPath_FS. Relative Local entries therefore match, and so does any entry in
+                    ' sLocal or a folder below it, but not a sibling whose name begins with it.
+                    If (sValue & "\").StartsWith(sLocal & "\", StringComparison.OrdinalIgnoreCase) OrElse (sPath_FS & "\" & sValue & "\").StartsWith(sLocal & "\", StringComparison.OrdinalIgnoreCase) Then
                         If bDelete And nArea_Line >= 0 Then
                             nDst = nArea_Line + 1
                             ' Blanks the whole area from its header up to the next header. An area
@@ -527,9 +527,8 @@ Partial Public Class ZalvoTor
                 Next
                 ReDim Preserve sLines(nDst - 1)
 
-                ' Because the file is deleted first, WriteTextFile finds no file to check for a
-                ' BOM and writes with Encoding.Default.
-                DeleteFile(sPath_Cfg)
+                ' The file is overwritten in place, so WriteTextFile keeps a Unicode file's
+                ' encoding, and a write that cannot start leaves the file as it was.
                 If WriteTextFile(sPath_Cfg, Join(sLines, vbCrLf), False, Nothing) Then Return 1
                 Return -1
             End If
@@ -627,8 +626,9 @@ Partial Public Class ZalvoTor
                            (aBOM(0) = 0 AndAlso aBOM(1) = 0 AndAlso aBOM(2) = 254 AndAlso aBOM(3) = 255) Then
                             enc = System.Text.Encoding.Unicode
                         End If
-                        fsFile.Close()
                     End If
+                    ' Closed before the write below, however many bytes were read.
+                    fsFile.Close()
                 End If
             End If
 

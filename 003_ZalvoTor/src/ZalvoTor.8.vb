@@ -156,7 +156,8 @@ Partial Public Class ZalvoTor
 
             ' Move any subdirectories
             For Each sPath As String In My.Computer.FileSystem.GetDirectories(sFolder_Source, FileIO.SearchOption.SearchTopLevelOnly)
-                My.Computer.FileSystem.MoveDirectory(sPath, sFolder_Dest & "\" & sFolder_Shortname, True)
+                ' Each subfolder keeps its own name below the destination.
+                My.Computer.FileSystem.MoveDirectory(sPath, sFolder_Dest & "\" & System.IO.Path.GetFileName(sPath), True)
             Next
 
             ' Move any top level files
