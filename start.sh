@@ -14,13 +14,13 @@ dotnet build "$root/ZalvoTor.slnx" -nologo -v q
 rm -rf "$run" && mkdir -p "$run"
 case $prog in
   KillMipmaps)
-    cp "$(bin 001_KillMipmaps)/KillMipmaps.exe" "$run/"
+    cp "$(bin KillMipmaps)/KillMipmaps.exe" "$run/"
     cp -r "$root/stubs/archive/FS9/CYYJ" "$run/" ;;
   CheckForUpdate)
-    cp "$(bin 002_CheckForUpdate)/CheckForUpdate.exe" "$(bin 002_CheckForUpdate)/DotNetZip.dll" "$root/stubs/archive/Config.dat" "$run/" ;;
+    cp "$(bin CheckForUpdate)/CheckForUpdate.exe" "$(bin CheckForUpdate)/DotNetZip.dll" "$root/stubs/archive/Config.dat" "$run/" ;;
   ZalvoTor)
     cp -r "$root/stubs/archive/." "$run/"
-    cp "$(bin 001_KillMipmaps)/KillMipmaps.exe" "$(bin 002_CheckForUpdate)/CheckForUpdate.exe" "$(bin 003_ZalvoTor)/ZalvoTor.exe" "$(bin 003_ZalvoTor)/DotNetZip.dll" "$run/"
+    cp "$(bin KillMipmaps)/KillMipmaps.exe" "$(bin CheckForUpdate)/CheckForUpdate.exe" "$(bin ZalvoTor)/ZalvoTor.exe" "$(bin ZalvoTor)/DotNetZip.dll" "$run/"
     bash "$root/stubs/fs9/setup.sh" "$root/run/FS9" ;;
 esac
 if [ -f "$run/Config.dat" ]; then
