@@ -35,7 +35,7 @@ Public Class CheckForUpdate
 #Region "   Form Events and supporting subs"
 
     'form load
-    Private Sub CheckUpdates_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
+    Private Sub CheckForUpdate_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
         WindowState = FormWindowState.Minimized
 
         If ReadTextFile_Line("Config.dat", Config_dat) Then

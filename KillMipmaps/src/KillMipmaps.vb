@@ -15,7 +15,7 @@ Public Class KillMipmaps
     ''' </summary>
     Friend bAbort As Boolean = False
 
-    Private Sub CollectTextures_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
+    Private Sub KillMipmaps_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
         Text = APP_NAME & " - Version " & APP_VERSION
 
         clbTextures.Visible = False
@@ -82,7 +82,7 @@ Public Class KillMipmaps
     ''' This handler is shared by the four category boxes. Checking any one of them turns off Select
     ''' and hides the list.
     ''' </summary>
-    Private Sub chkGPs_CheckedChanged(ByVal sender As Object, ByVal e As System.EventArgs) Handles chkGPs.CheckedChanged, chkSAMM.CheckedChanged, chkBuildings.CheckedChanged, chkAll.CheckedChanged
+    Private Sub chkCategory_CheckedChanged(ByVal sender As Object, ByVal e As System.EventArgs) Handles chkGPs.CheckedChanged, chkSAMM.CheckedChanged, chkBuildings.CheckedChanged, chkAll.CheckedChanged
         Dim chk As CheckBox = sender
 
         If chk.Checked Then
@@ -151,7 +151,7 @@ Public Class KillMipmaps
         Next
     End Sub
 
-    Private Sub clbCategories_SelectedIndexChanged(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles clbTextures.SelectedIndexChanged
+    Private Sub clbTextures_SelectedIndexChanged(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles clbTextures.SelectedIndexChanged
         EnableControls()
     End Sub
 
@@ -171,7 +171,7 @@ Public Class KillMipmaps
         EnableControls()
     End Sub
 
-    Private Sub btnUncheck_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnUncheckAll.Click
+    Private Sub btnUncheckAll_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnUncheckAll.Click
         Dim nIndex As Integer
 
         For nIndex = 0 To clbTextures.Items.Count - 1

@@ -35,7 +35,7 @@ Public Class CheckForUpdate
     End Sub
 
 
-    Private Sub CheckUpdates_Load(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Load
+    Private Sub CheckForUpdate_Load(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Load
 
         Me.WindowState = FormWindowState.Minimized
 
@@ -115,7 +115,7 @@ Public Class CheckForUpdate
 
     Private Sub CheckUpdateControlFile(ByVal sender As Object, ByVal e As Net.DownloadStringCompletedEventArgs)
 
-        Dim sProgLoc As String = ""
+        Dim sError As String = ""
 
         sZipSave = ""
 
@@ -133,7 +133,7 @@ Public Class CheckForUpdate
                 Dim i As Integer
                 Dim sMsg As String
 
-                sProgLoc = "The update control file is invalid."
+                sError = "The update control file is invalid."
 
                 sUpdate = Split(e.Result, "|")
 
@@ -182,10 +182,10 @@ Public Class CheckForUpdate
                                         wc.DownloadFileAsync(urlUpdate, sZipSave)
                                         My.Forms.ProgressBar.NewProgressBar(1, "Downloading " & sZipName, ProgressBarStyle.Marquee)
 
-                                        sProgLoc = ""
+                                        sError = ""
 
                                     Else
-                                        sProgLoc = ""
+                                        sError = ""
                                         Me.Close()
 
                                     End If
@@ -195,7 +195,7 @@ Public Class CheckForUpdate
                             End If
 
                         Else
-                            sProgLoc = ""
+                            sError = ""
                             Me.Close()
 
                         End If
@@ -209,7 +209,7 @@ Public Class CheckForUpdate
             Else
 
                 If Not e.Error.Message.Contains("404") Then
-                    sProgLoc = sProblem & e.Error.Message
+                    sError = sProblem & e.Error.Message
                 Else
                     ' No update is published: the check ends without a message.
                     MessageBox_NonModal.CloseMsgBox()
@@ -218,11 +218,11 @@ Public Class CheckForUpdate
             End If
 
         Catch ex As Net.WebException
-            sProgLoc = ex.Message
+            sError = ex.Message
         Finally
-            If sProgLoc <> "" Then
+            If sError <> "" Then
                 MessageBox_NonModal.CloseMsgBox()
-                MsgBox(sProgLoc, MsgBoxStyle.Exclamation)
+                MsgBox(sError, MsgBoxStyle.Exclamation)
                 DeleteFile(sZipSave)
                 Me.Close()
             End If

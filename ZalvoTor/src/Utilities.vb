@@ -204,31 +204,31 @@ Module Utilities
         ' read binary byte buffer from file
         ' return: 0 if failure, otherwise # of bytes read
 
-        Dim sda As FileStream = Nothing
+        Dim fs As FileStream = Nothing
         Dim nBytesRead As Integer
         Dim bError As Boolean
         bError = True
         If File.Exists(sPath) Then
             Try
                 Dim fileInfo As New FileInfo(sPath)
-                sda = fileInfo.OpenRead()
-                If sda IsNot Nothing Then
+                fs = fileInfo.OpenRead()
+                If fs IsNot Nothing Then
                     ' The whole file is read from the start. Files of 12 bytes or fewer, or larger
                     ' than Integer.MaxValue bytes, return 0. The buffer is only ever enlarged,
                     ' never shrunk.
-                    nBytesRead = CInt(sda.Length)
+                    nBytesRead = CInt(fs.Length)
                     If nBytesRead > 12 Then
                         If nBytesRead > UBound(buffer) Then ReDim buffer(0 To nBytesRead - 1)
-                        sda.Read(buffer, 0, nBytesRead)
+                        fs.Read(buffer, 0, nBytesRead)
                         bError = False
                     End If
                 End If
             Catch ex As Exception
                 MsgBox("Unable to access file." & vbNewLine & vbNewLine & ex.Message, MsgBoxStyle.Critical)
             Finally
-                If sda IsNot Nothing Then
-                    sda.Close()
-                    sda.Dispose()
+                If fs IsNot Nothing Then
+                    fs.Close()
+                    fs.Dispose()
                 End If
             End Try
         Else
@@ -240,25 +240,25 @@ Module Utilities
 
     Friend Function WriteDataFile(ByVal sPath As String, ByRef buffer() As Byte, ByVal nOffset As Long, ByVal nBytesToWrite As Integer) As Boolean
         ' if success then True, false otherwise
-        Dim sda As FileStream = Nothing
+        Dim fs As FileStream = Nothing
         If sPath <> "" And buffer.Length > 0 Then
             Try
                 ' File.Create truncates any existing file, so a nonzero nOffset leaves zero bytes
                 ' before the data.
-                sda = File.Create(sPath)
-                If sda IsNot Nothing Then
-                    If nOffset = 0 OrElse sda.Seek(nOffset, SeekOrigin.Begin) = nOffset Then
-                        sda.Write(buffer, 0, nBytesToWrite)
+                fs = File.Create(sPath)
+                If fs IsNot Nothing Then
+                    If nOffset = 0 OrElse fs.Seek(nOffset, SeekOrigin.Begin) = nOffset Then
+                        fs.Write(buffer, 0, nBytesToWrite)
                         ' True only if at least one byte was written.
-                        Return sda.Position > nOffset
+                        Return fs.Position > nOffset
                     End If
                 End If
             Catch ex As Exception
                 MsgBox("Unable to write """ & sPath & """." & vbNewLine & ex.Message, MsgBoxStyle.Critical)
             Finally
-                If sda IsNot Nothing Then
-                    sda.Close()
-                    sda.Dispose()
+                If fs IsNot Nothing Then
+                    fs.Close()
+                    fs.Dispose()
                 End If
             End Try
         End If

@@ -57,16 +57,16 @@ Partial Public Class ZalvoTor
     ''' opens only for the button.
     ''' </summary>
     Private Sub btnPath_Install_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles btnPath_Install.Click, tbPath_Install.LostFocus
-        Dim sIF As String = ""
+        Dim sFolder_Start As String = ""
 
         If sender Is btnPath_Install Then
             If tbPath_Install.Text <> "" Then
-                sIF = tbPath_Install.Text
+                sFolder_Start = tbPath_Install.Text
             Else
-                sIF = tbPath_FS.Text & "\Addon Scenery"
+                sFolder_Start = tbPath_FS.Text & "\Addon Scenery"
             End If
 
-            ChooseFolder(tbPath_Install, sIF, True)
+            ChooseFolder(tbPath_Install, sFolder_Start, True)
         End If
 
         If tbPath_Install.Text <> "" Then
@@ -398,7 +398,7 @@ Partial Public Class ZalvoTor
         EnableControls()
     End Sub
 
-    Private Sub chkEVIs_Clicked(ByVal sender As Object, ByVal e As System.EventArgs) Handles rbEVI.Click, chkEVI.Click
+    Private Sub chkEVI_Clicked(ByVal sender As Object, ByVal e As System.EventArgs) Handles rbEVI.Click, chkEVI.Click
         If bInstalled_EVI = False Then
             If SkipCompatibility("EVI Shorelines") Then
                 If sender Is chkEVI And chkEVI.Checked Then
@@ -417,7 +417,7 @@ Partial Public Class ZalvoTor
         EnableControls()
     End Sub
 
-    Private Sub chkAI_VFC_CheckedChanged(ByVal sender As Object, ByVal e As System.EventArgs) _
+    Private Sub chkStaticAC_CheckedChanged(ByVal sender As Object, ByVal e As System.EventArgs) _
     Handles chkStaticAC_3.CheckedChanged, chkStaticAC_4.CheckedChanged, chkStaticAC_2.CheckedChanged, chkStaticAC_1.CheckedChanged, chkStaticAC_5.CheckedChanged, chkStaticAC_6.CheckedChanged
         EnableControls()
     End Sub

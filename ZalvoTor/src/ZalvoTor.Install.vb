@@ -205,7 +205,7 @@ Public Partial Class ZalvoTor
         CopyFolder(sFolder_Unique & "\Compatibility Files", sFolder_Compatibility, False)
 
         'Overwrite with PV2 base files, if appropriate
-        If sVer = VER_Pv2 Then
+        If sVer = VER_PV2 Then
             DeleteFile(sFolder_Main_Scenery & "\lib_Misc.bgl") 'in case one was mistakenly installed
             ' These deletes must run before the PV2 copies so that only PV2's own versions of
             ' these files remain.

@@ -11,7 +11,7 @@ Partial Public Class ZalvoTor
     Private Sub InstallFilesInFolder(ByVal sFolder As String, ByVal bInstall As Boolean,
                              ByVal bEnable As Boolean, ByVal bSearchAllSubs As Boolean)
         Dim sFile As String, sPath_Dst As String, sVer_BGL As String = ""
-        Dim sEXE As String,
+        Dim sBGL As String,
             sBMP As String, sDDS As String,
             sFolder_Sub As String,
             SearchOpt As FileIO.SearchOption
@@ -21,21 +21,21 @@ Partial Public Class ZalvoTor
 
         If bInstall Then
 
-            For Each sEXE In My.Computer.FileSystem.GetFiles(sFolder, SearchOpt, "*.bgl")
+            For Each sBGL In My.Computer.FileSystem.GetFiles(sFolder, SearchOpt, "*.bgl")
                 sVer_BGL = ""
                 ' Later checks win, so a path carrying several tags is treated as FSX before FS9
                 ' before PV2. The match is case-sensitive and runs on the full path.
-                If ((sEXE.IndexOf("_PV2.") > 0) Or (sEXE.IndexOf("_P.") > 0)) Then sVer_BGL = VER_Pv2
-                If ((sEXE.IndexOf("_FS9.") > 0) Or (sEXE.IndexOf("_9.") > 0)) Then sVer_BGL = VER_FS9
-                If ((sEXE.IndexOf("_FSX.") > 0) Or (sEXE.IndexOf("_X.") > 0)) Then sVer_BGL = VER_FSX
+                If ((sBGL.IndexOf("_PV2.") > 0) Or (sBGL.IndexOf("_P.") > 0)) Then sVer_BGL = VER_PV2
+                If ((sBGL.IndexOf("_FS9.") > 0) Or (sBGL.IndexOf("_9.") > 0)) Then sVer_BGL = VER_FS9
+                If ((sBGL.IndexOf("_FSX.") > 0) Or (sBGL.IndexOf("_X.") > 0)) Then sVer_BGL = VER_FSX
 
                 ' Untagged BGLs are always copied; tagged ones only when they match the version
                 ' being installed.
                 If (sVer_BGL = "") Or sVer_BGL.Equals(sVer_Install) Then
-                    CopyFileToFolder(sEXE, sFolder_Main_Scenery, False)
+                    CopyFileToFolder(sBGL, sFolder_Main_Scenery, False)
                 End If
 
-                sFile = System.IO.Path.GetFileName(sEXE)
+                sFile = System.IO.Path.GetFileName(sBGL)
                 ' A disabled file keeps its name with ".xxx" appended: a.bgl becomes a.bgl.xxx.
                 If Not bEnable Then RenameFile(sFolder_Main_Scenery & "\" & sFile, sFile & ".xxx")
             Next
@@ -58,7 +58,7 @@ Partial Public Class ZalvoTor
             End If
 
             ' A P3Dv2 install takes the PV2 subfolder; every other install its FS9 or FSX one.
-            If FolderExists(sFolder & "\PV2", False) And sVer.Equals(VER_Pv2) Then
+            If FolderExists(sFolder & "\PV2", False) And sVer.Equals(VER_PV2) Then
                 InstallFilesInFolder(sFolder & "\PV2", bInstall, bEnable, False)
             Else
 
@@ -141,7 +141,7 @@ Partial Public Class ZalvoTor
         ProgressBar.UpdateProgressBar(-1, -1, "Installing miscellaneous files")
 
         ' Version-specific effects are copied before the common archive effects.
-        If sVer = VER_Pv2 Then sPath_Effects = sFolder_Archive & "\Pv2" Else sPath_Effects = sFolder_Unique
+        If sVer = VER_PV2 Then sPath_Effects = sFolder_Archive & "\Pv2" Else sPath_Effects = sFolder_Unique
 
         CopyFiles(sPath_Effects & "\Effects", sFolder_FS & "\Effects", "", False)
         CopyFiles(sFolder_Archive & "\Effects", sFolder_FS & "\Effects", "", False)
@@ -175,10 +175,10 @@ Partial Public Class ZalvoTor
     ''' </summary>
     Private Sub SaveAI(sFolder_AI As String, bEnable As Boolean)
         Dim bContinue As Boolean = True
-        Dim sBGL_All, sBGL_Pv1, sBGL_Airport, sBGL_AI_P(),
-            sBGL_AI_NoRename() As String,
+        Dim sItem, sName_FSX, sFolders_AI(),
+            sBGL_Disable() As String,
             sFolder_Aircraft, sFolder_Dst,
-            sFolder_Texture, sFile, sPath_Scenery(), sPathBGL As String,
+            sFolder_Texture, sFile, sFields(), sPathBGL As String,
             sBMP_FSX, sBMP_FS9 As String
         Dim nIndex As Integer
 
@@ -187,11 +187,11 @@ Partial Public Class ZalvoTor
 
         If bContinue Then
 
-            sPath_Scenery = Split(sFolder_AI, "|")
-            sBGL_AI_P = Split(sPath_Scenery(1), ",")
-            For Each sBGL_Pv1 In sBGL_AI_P
-                sBGL_Pv1 = sBGL_Pv1.Trim
-                sFolder_AI = sFolder_Archive & "\AI\" & sBGL_Pv1
+            sFields = Split(sFolder_AI, "|")
+            sFolders_AI = Split(sFields(1), ",")
+            For Each sItem In sFolders_AI
+                sItem = sItem.Trim
+                sFolder_AI = sFolder_Archive & "\AI\" & sItem
 
                 ' Only the first Traffic* file whose name contains "_" plus sVer_Install is
                 ' copied; Exit For stops the search.
@@ -234,11 +234,11 @@ Partial Public Class ZalvoTor
                                     If sVer_Install <> VER_FS9 Then
 
                                         For Each sBMP_FSX In My.Computer.FileSystem.GetFiles(sFolder_Archive & "\AI\", FileIO.SearchOption.SearchAllSubDirectories, "prop*_FSX.bmp")
-                                            sBGL_Airport = GetLastPathElement(sBMP_FSX)
+                                            sName_FSX = GetLastPathElement(sBMP_FSX)
 
                                             ' Strips the 8-character "_FSX.bmp" suffix, so
                                             ' "prop1_FSX.bmp" becomes "prop1.bmp".
-                                            sBMP_FS9 = sBGL_Airport.Substring(0, sBGL_Airport.Length - 8) & ".bmp"
+                                            sBMP_FS9 = sName_FSX.Substring(0, sName_FSX.Length - 8) & ".bmp"
                                             For Each sFolder_Texture In My.Computer.FileSystem.GetDirectories(sFolder_Dst, FileIO.SearchOption.SearchTopLevelOnly)
                                                 ' Prefixing "\" shifts the index by one, so the
                                                 ' folder name is compared without its backslash:
@@ -261,19 +261,19 @@ Partial Public Class ZalvoTor
                         Next
                     End If
                 End If
-            Next sBGL_Pv1
+            Next sItem
 
-            If sPath_Scenery.Count > 2 Then
-                sBGL_AI_NoRename = Split(sPath_Scenery(2), ",")
-                For Each sBGL_Pv1 In sBGL_AI_NoRename
-                    nIndex = sBGL_Pv1.IndexOf("*")
+            If sFields.Count > 2 Then
+                sBGL_Disable = Split(sFields(2), ",")
+                For Each sItem In sBGL_Disable
+                    nIndex = sItem.IndexOf("*")
                     ' "*" becomes "_" plus sVer_Install; with sVer_Install = V, "Traffic*.bgl"
                     ' becomes "Traffic_V.bgl". The appended space keeps Substring valid when "*"
                     ' is last and is trimmed below. A leading "*" (index 0) is left as is.
-                    If nIndex > 0 Then sBGL_Pv1 = sBGL_Pv1.Substring(0, nIndex) & "_" & sVer_Install & (sBGL_Pv1 & " ").Substring(nIndex + 1)
-                    sBGL_All = sFolder_Main_Scenery & "\" & sBGL_Pv1.Trim
+                    If nIndex > 0 Then sItem = sItem.Substring(0, nIndex) & "_" & sVer_Install & (sItem & " ").Substring(nIndex + 1)
+                    sPathBGL = sFolder_Main_Scenery & "\" & sItem.Trim
                     ' Field 2 entries are disabled whatever bEnable is.
-                    If FileExists(sBGL_All, False) Then DisableFile(sBGL_All)
+                    If FileExists(sPathBGL, False) Then DisableFile(sPathBGL)
                 Next
             End If
         End If
@@ -321,7 +321,7 @@ Partial Public Class ZalvoTor
     ''' <summary>
     ''' Clicking the form takes focus, which can raise GotFocus and so EnableControls.
     ''' </summary>
-    Private Sub Form_GotFocus(sender As Object, e As EventArgs) Handles Me.MouseClick
+    Private Sub Form_MouseClick(sender As Object, e As EventArgs) Handles Me.MouseClick
         Focus()
     End Sub
 

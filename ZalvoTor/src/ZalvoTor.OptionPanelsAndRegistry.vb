@@ -422,19 +422,19 @@ Partial Public Class ZalvoTor
 
   Private Function NoStaticEquiv(sCustomAI As String) As Boolean
 
-    Dim sX As String
+    Dim sName As String
 
     ' Compares only the name before the first "("; the appended "(" keeps IndexOf from returning
     ' -1. E.g. "Beaver (float)" gives "Beaver".
-    sX = sCustomAI.Substring(0, (sCustomAI & "(").IndexOf("(")).Trim()
+    sName = sCustomAI.Substring(0, (sCustomAI & "(").IndexOf("(")).Trim()
 
     ' Any static entry starting with the AI name counts as an equivalent, ignoring case.
-    If STATIC_AC_1.StartsWith(sX, StringComparison.OrdinalIgnoreCase) Then Return False
-    If STATIC_AC_2.StartsWith(sX, StringComparison.OrdinalIgnoreCase) Then Return False
-    If STATIC_AC_3.StartsWith(sX, StringComparison.OrdinalIgnoreCase) Then Return False
-    If STATIC_AC_4.StartsWith(sX, StringComparison.OrdinalIgnoreCase) Then Return False
-    If STATIC_AC_5.StartsWith(sX, StringComparison.OrdinalIgnoreCase) Then Return False
-    If STATIC_AC_6.StartsWith(sX, StringComparison.OrdinalIgnoreCase) Then Return False
+    If STATIC_AC_1.StartsWith(sName, StringComparison.OrdinalIgnoreCase) Then Return False
+    If STATIC_AC_2.StartsWith(sName, StringComparison.OrdinalIgnoreCase) Then Return False
+    If STATIC_AC_3.StartsWith(sName, StringComparison.OrdinalIgnoreCase) Then Return False
+    If STATIC_AC_4.StartsWith(sName, StringComparison.OrdinalIgnoreCase) Then Return False
+    If STATIC_AC_5.StartsWith(sName, StringComparison.OrdinalIgnoreCase) Then Return False
+    If STATIC_AC_6.StartsWith(sName, StringComparison.OrdinalIgnoreCase) Then Return False
 
     Return True
 
@@ -461,21 +461,21 @@ Partial Public Class ZalvoTor
     Dim rkVer As Microsoft.Win32.RegistryKey
     Dim sPath As String
     Dim sValue As String = Nothing
-    Dim nWow6432 As String = ""
+    Dim sWow6432 As String = ""
 
     Try
       Do
         If bUninstall Then
-          sPath = "Software\" & nWow6432 & "Microsoft\Windows\CurrentVersion\Uninstall\" & sKey
+          sPath = "Software\" & sWow6432 & "Microsoft\Windows\CurrentVersion\Uninstall\" & sKey
         Else
           ' The "Prepar3D v2" test must stay ahead of the plain "Prepar3D" test, because v2 keys
           ' also start with "Prepar3D" but live under a different vendor key.
           If sKey.StartsWith("Prepar3D v2", StringComparison.OrdinalIgnoreCase) Then
-            sPath = "Software\" & nWow6432 & "Lockheed Martin\" & sKey
+            sPath = "Software\" & sWow6432 & "Lockheed Martin\" & sKey
           ElseIf sKey.StartsWith("Prepar3D", StringComparison.OrdinalIgnoreCase) Then
-            sPath = "Software\" & nWow6432 & "LockheedMartin\" & sKey
+            sPath = "Software\" & sWow6432 & "LockheedMartin\" & sKey
           Else
-            sPath = "Software\" & nWow6432 & "Microsoft\Microsoft Games\" & sKey
+            sPath = "Software\" & sWow6432 & "Microsoft\Microsoft Games\" & sKey
           End If
         End If
 
@@ -509,8 +509,8 @@ Partial Public Class ZalvoTor
 
         ' Two passes at most: the native path first, then the Wow6432Node path; the second pass
         ' always ends the loop, found or not.
-        If sValue IsNot Nothing Or nWow6432 <> "" Then Exit Do
-        nWow6432 = "Wow6432Node\"
+        If sValue IsNot Nothing Or sWow6432 <> "" Then Exit Do
+        sWow6432 = "Wow6432Node\"
       Loop
 
       ' Not found returns "". On an exception this line is skipped, so the caller may get Nothing
@@ -548,7 +548,7 @@ Partial Public Class ZalvoTor
       sVer_Name = "P3Dv1"
     ElseIf rbPv2.Checked And sPath_Pv2 <> "" Then
       tbPath_AC.Text = sPath_AC_Pv2
-      If rbNew.Checked Or rbUpdate.Checked Then sVer = VER_Pv2
+      If rbNew.Checked Or rbUpdate.Checked Then sVer = VER_PV2
       sVer_Name = "P3Dv2"
     End If
 

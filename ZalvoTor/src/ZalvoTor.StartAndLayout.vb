@@ -8,7 +8,7 @@ Partial Public Class ZalvoTor
     Inherits System.Windows.Forms.Form
 
     '---------------------------------------------------------------------------------------------------------------------------------------------------
-    Private Sub FSInstall_Load(ByVal sender As Object, ByVal e As System.EventArgs) Handles MyBase.Load
+    Private Sub ZalvoTor_Load(ByVal sender As Object, ByVal e As System.EventArgs) Handles MyBase.Load
         Dim aCONFIG As String() = Nothing
         Close_KillMipmaps()
         sFolder_Archive = Application.StartupPath

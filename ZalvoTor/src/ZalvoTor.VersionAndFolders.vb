@@ -126,7 +126,7 @@ Partial Public Class ZalvoTor
                         tbPath_Install.Text = sPath_Temp
                     End If
                 End If
-            Catch UnauthorizedAccessException As UnauthorizedAccessException
+            Catch ex As UnauthorizedAccessException
                 Cursor = Cursors.Arrow
                 MsgBox("You are not authorized to access this folder")
             End Try
@@ -136,14 +136,14 @@ Partial Public Class ZalvoTor
 
     Private Function CheckInstallFolder(sTopFolder As String, sKeyFile As String) As String
         Dim nFound As Integer = 0
-        Dim bNew As Boolean
+        Dim bNotNew As Boolean
         Dim sFile As String
         Dim sMsg As String
         ' Nothing, not "", so that a copy found in the picked folder itself (relative name "")
         ' counts too.
         Dim sFile_Last As String = Nothing
 
-        bNew = Not rbNew.Checked
+        bNotNew = Not rbNew.Checked
         sFile = tbPath_Install.Text
         If tbPath_Install.Text <> "" Then
             ' Three characters or fewer is a drive root such as "C:\", which is refused.
@@ -197,9 +197,9 @@ Partial Public Class ZalvoTor
                             Next
 
                         End If
-                        ' Any copy found while not in New mode leads to the offer to switch to
+                        ' Any copy found in New mode leads to the offer to switch to
                         ' Update. Declining clears the path.
-                        If (Not bNew And nFound > 0) Then
+                        If (Not bNotNew And nFound > 0) Then
                             If MsgBox(AIRPORT & " already installed in this folder.  Update it?", MsgBoxStyle.YesNo) = MsgBoxResult.Yes _
                             Then
                                 rbUpdate.Checked = True
@@ -223,7 +223,7 @@ Partial Public Class ZalvoTor
                             tbPath_Install.Text = ""
                         End If
                         Cursor = Cursors.Arrow
-                    Catch UnauthorizedAccessException As UnauthorizedAccessException
+                    Catch ex As UnauthorizedAccessException
                         Cursor = Cursors.Arrow
                         MsgBox("You are not authorized to access this folder")
                     End Try
@@ -272,7 +272,7 @@ Partial Public Class ZalvoTor
         Dim bFS9 As Boolean = (sVer = VER_FS9)
         Dim bFSX As Boolean = (sVer = VER_FSX)
         Dim bPv1 As Boolean = (sVer = VER_PV1)
-        Dim bPv2 As Boolean = (sVer = VER_Pv2)
+        Dim bPv2 As Boolean = (sVer = VER_PV2)
         Dim bNot_Pv2 As Boolean
 
         ' Enabling happens in stages. Choosing a version enables New and Update. Choosing a
@@ -554,7 +554,7 @@ Partial Public Class ZalvoTor
             sPath_Pv1 = tbPath_FS.Text
             sExe_Temp = "Prepar3D"
         ElseIf rbPv2.Checked Then
-            sProduct = VER_Pv2
+            sProduct = VER_PV2
             sPath_Pv2 = tbPath_FS.Text
             sExe_Temp = "Prepar3D"
         End If
@@ -564,7 +564,7 @@ Partial Public Class ZalvoTor
                     MsgBox("The selected folder does not contain " & sProduct & ".  Please select another folder")
                     tbPath_FS.Focus()
                 End If
-            Catch UnauthorizedAccessException As UnauthorizedAccessException
+            Catch ex As UnauthorizedAccessException
                 MsgBox("You are not authorized to access this folder")
                 tbPath_FS.Text = ""
             End Try
@@ -572,7 +572,7 @@ Partial Public Class ZalvoTor
         CheckCurrentStatus()
     End Sub
 
-    Private Sub rbFor_CheckedChanged(sender As Object, e As EventArgs) _
+    Private Sub rbMode_Click(sender As Object, e As EventArgs) _
      Handles rbNew.Click, rbUpdate.Click
         If DirectCast(sender, RadioButton).Checked Then
 

@@ -46,7 +46,7 @@ Partial Public Class ZalvoTor
     Private Const VER_FS9 As String = "FS9"
     Private Const VER_FSX As String = "FSX"
     Private Const VER_PV1 As String = "Pv1"
-    Private Const VER_Pv2 As String = "Pv2"
+    Private Const VER_PV2 As String = "Pv2"
 
     ' These are initial vaules that are passed through the install batch process:
     Friend AIRPORT As String = ""
