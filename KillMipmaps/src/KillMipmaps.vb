@@ -5,7 +5,7 @@ Imports System.IO
 ''' </summary>
 Public Class KillMipmaps
     ''' <summary>
-    ''' This must match the folder name written in BackupMipmappedTexture.
+    ''' The folder that BackupMipmappedTexture copies into, which the listings leave out.
     ''' </summary>
     Const MIPMAP_BACKUP As String = "Mipmaps Backup"
     Friend Const APP_NAME As String = "Kill Mipmaps"
@@ -138,7 +138,7 @@ Public Class KillMipmaps
         nOffset = sPath.Length + 1
         For Each sTmp As String In My.Computer.FileSystem.GetFiles(sPath, FileIO.SearchOption.SearchAllSubDirectories)
             ' The backup folder is excluded so that backed-up copies are never listed or processed
-            ' again. This test must use the same name that BackupMipmappedTexture builds.
+            ' again.
             If sTmp.ToUpper.IndexOf("\" & MIPMAP_BACKUP.ToUpper & "\") < 0 Then
                 If Path.GetExtension(sTmp).Equals(".bmp", StringComparison.OrdinalIgnoreCase) Or _
                     Path.GetExtension(sTmp).Equals(".dds", StringComparison.OrdinalIgnoreCase) Then
@@ -348,7 +348,7 @@ All_Done:
     Private Function BackupMipmappedTexture(ByVal sPath_File As String, ByVal sBase As String) As Boolean
         Dim sBackup As String
 
-        sBackup = Application.StartupPath & "\Mipmaps Backup\"
+        sBackup = Application.StartupPath & "\" & MIPMAP_BACKUP & "\"
 
         ' The backup mirrors the file's path relative to sBase under the backup folder. For
         ' example, a file in sBase\a\b is copied into Mipmaps Backup\a\b, and a file in sBase

@@ -56,7 +56,7 @@ Friend Class MessageBox_NonModal
         If frmMessageBox IsNot Nothing Then frmMessageBox.Close()
 
         frmMessageBox = New MessageBox_NonModal
-        frmMessageBox.Text = "Kill Mipmaps"
+        frmMessageBox.Text = KillMipmaps.APP_NAME
         frmMessageBox.lblMsg.Text = sMsg
 
         ' Centres over the main form. For example, a main form 600 wide and a box 308 wide gives
@@ -90,7 +90,7 @@ Friend Class MessageBox_NonModal
         Dim sizeMax As Size
         Dim ptLbl As Point
 
-        Me.Text = "Kill Mipmaps"
+        Me.Text = KillMipmaps.APP_NAME
 
         ' Keeps a 50 px margin so long text wraps. The 292x76 client area allows at most 242x26.
         sizeMax = Me.ClientSize

@@ -324,7 +324,7 @@ Public Class ProgressBar
 
     Private Shared Sub OpenPB(ByVal pb As ProgressBar, ByVal nMax As Long, ByVal nValue As Long, ByVal sInform As String, ByVal sOwner As String, ByVal pbStyle As ProgressBarStyle)
 
-        pb.Text = "Kill Mipmaps"
+        pb.Text = KillMipmaps.APP_NAME
 
         pb.lblInform.Text = sInform
 

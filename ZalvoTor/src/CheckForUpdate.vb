@@ -256,7 +256,7 @@ Public Class CheckForUpdate
 
                 If Not IsZip(sZipSave, True, False) Then
                     If nReTrys < 0 Then
-                        MsgBox("ChkForUpdate is having difficulty downloading the update.  It has made " & (3).ToString & " unsuccessful attempts.  Please try again later or download manually from """ & urlUpdate.ToString & """.")
+                        MsgBox("ChkForUpdate is having difficulty downloading the update.  It has made " & (MAX_RETRYS + 1).ToString & " unsuccessful attempts.  Please try again later or download manually from """ & urlUpdate.ToString & """.")
                     End If
                     DeleteFile(sZipSave)
                 Else

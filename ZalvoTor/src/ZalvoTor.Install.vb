@@ -420,11 +420,11 @@ Public Partial Class ZalvoTor
                     If bCYYJ AndAlso bInstalled_VicPlus_V7 AndAlso (sVer = VER_FSX Or sVer = VER_PV1) Then
                         ' The offer is made only if files matching KEYFILE*.bgl remain anywhere
                         ' under Vic+ Higher Priority.
-                        If My.Computer.FileSystem.GetFiles(sPath_Installed_VicPlus_V7 & "\VicPlus Higher Priority", _
+                        If My.Computer.FileSystem.GetFiles(sPath_Installed_VicPlus_V7 & "\" & TOPFOLDER_VICPLUS, _
                                                            FileIO.SearchOption.SearchAllSubDirectories, KEYFILE & "*.bgl").Count > 0 Then
                             If MsgBox("Victoria+ FX Ver. 7 still contains an earlier version of CYYJ. This may unnecessarily " &
                                       "consume system resources.  Would you like that version of CYYJ deleted from Vic+?", MsgBoxStyle.YesNo) = MsgBoxResult.Yes Then
-                                sItem = sPath_Installed_VicPlus_V7 & "\VicPlus Higher Priority\scenery"
+                                sItem = sPath_Installed_VicPlus_V7 & "\" & TOPFOLDER_VICPLUS & "\scenery"
                                 DeleteCYYJFromVicPlus(sItem, sPath_Installed_VicPlus_V7)
                                 'Replace Laurier immovable on the ramp
                                 CopyFileToFolder("VicPlus FSX Updates\CCGS_Laurier_(Shoal Pt)_FSX.BGL", sItem, False)

@@ -178,8 +178,8 @@ Partial Public Class ZalvoTor
             ADDON_NAME = AIRPORT & " " & VERSION
             KEYFILE = "ADE_" & AIRPORT & "_"
 
-            ' The title's version is fixed here and does not come from Config.dat.
-            Text = AIRPORT & " Installer - Version 2.00"
+            ' The title shows the installer's own version, not one from Config.dat.
+            Text = AIRPORT & " Installer - Version " & INSTALLER_VERSION
             rbCompatibility_Multiple.Checked = False
 
             ' True only here; resizes pass False.
