@@ -58,7 +58,7 @@ Public Class CheckForUpdate
                 End If
             Next
 
-            sTitle = "Check for Updates - " & sAppName & CStr(IIf(sVersion <> "", " " & sVersion, ""))
+            sTitle = "Check for Updates - " & sAppName & IIf(sVersion <> "", " " & sVersion, "")
             Text = sTitle
             sProblem = "There was a problem running the update check. " &
                 "Please try again later.  If the problem persists, please report it" &
@@ -129,7 +129,6 @@ Public Class CheckForUpdate
     'Check for updates
     Private Sub CheckUpdateControlFile(ByVal sender As Object, ByVal e As System.Net.DownloadStringCompletedEventArgs)
         Dim nPos As Integer
-        Dim a_result As MsgBoxResult
         Dim sMsg As String
         Dim sError As String = ""
 
@@ -158,7 +157,6 @@ Public Class CheckForUpdate
                     'Compare the server's release number with the installed one, as numbers
                     If Val(sUpdate(0)) > Val(sRelease) Then
                         'Most recent release isn't installed
-                        a_result = 0
                         '| Release  | Download URL | Release notes
                         If sUpdate.Count > 1 Then
                             'Download URL is in the update file
@@ -168,7 +166,6 @@ Public Class CheckForUpdate
                                 sURL = sServer & "/" & sURL
                             End If
                             If sURL.EndsWith(".zip") Then
-                                nPos = sURL.LastIndexOf("/")
                                 sZipName = sAppName & "_" & sUpdate(0) & ".zip"
                                 sZipSave = sFolder_Save & "\" & sZipName
                                 urlUpdate = New Uri(sURL)

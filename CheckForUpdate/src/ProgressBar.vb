@@ -122,7 +122,7 @@ Friend Class ProgressBar
     frmProgressBar.lblInform.Text = sInform
     location = frmProgressBar.lblInform.Location
 
-    nW = CInt(frmProgressBar.lblInform.Size.Width)
+    nW = frmProgressBar.lblInform.Size.Width
     ' Centred against the outer window width, borders included.
     location.X = (frmProgressBar.Size.Width - nW) \ 2
 

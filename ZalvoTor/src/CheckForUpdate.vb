@@ -39,8 +39,6 @@ Public Class CheckForUpdate
 
         Me.WindowState = FormWindowState.Minimized
 
-        Dim sMsg As String
-
         If ZalvoTor.RELEASE <> "" Then
 
             sTitle = "Check for Updates - " & ZalvoTor.AIRPORT & IIf(ZalvoTor.VERSION <> "", " " & ZalvoTor.VERSION, "")
@@ -50,14 +48,13 @@ Public Class CheckForUpdate
 
             sMsg_NoConnection = "Unable to establish a connection to the " & ZalvoTor.AIRPORT & " server."
 
-            MessageBox_NonModal.MsgBox_NonModal("Attempting to contact " & ZalvoTor.AIRPORT & " server.", ProgressBarStyle.Blocks, -1, False)
+            MessageBox_NonModal.MsgBox_NonModal("Attempting to contact " & ZalvoTor.AIRPORT & " server.", 0, -1, False)
 
             GetControlFile()
 
         Else
 
-            sMsg = "Unable to read file ""Config.dat"" or file is invalid.  (It must be in the same folder, at the same level, as ""CheckForUpdate.exe""."
-            MsgBox(sMsg)
+            MsgBox("Unable to read file ""Config.dat"" or file is invalid.  (It must be in the same folder, at the same level, as ""CheckForUpdate.exe"".")
             End
 
         End If
@@ -148,8 +145,6 @@ Public Class CheckForUpdate
 
                         If Val(sUpdate(0)) > Val(ZalvoTor.RELEASE) Then
 
-                            Dim nTemp As MsgBoxResult = 0
-
                             If sUpdate.Count() > 1 Then
 
                                 sURL = sUpdate(1).Trim
@@ -159,8 +154,6 @@ Public Class CheckForUpdate
                                 End If
 
                                 If sURL.EndsWith(".zip") Then
-
-                                    i = sURL.LastIndexOf("/")
 
                                     sZipName = ZalvoTor.AIRPORT & "_" & sUpdate(0) & ".zip"
                                     sZipSave = sFolder_Save & "\" & sZipName

@@ -287,7 +287,7 @@ Module Utilities
             iOffset_Dest += 1
         Next
         For iOffset_Dest = iOffset_Dest To i + nBytes - 1
-            bDest(iOffset_Dest) = CByte(0)
+            bDest(iOffset_Dest) = 0
         Next
     End Sub
 
@@ -300,7 +300,7 @@ Module Utilities
         ' Stops at a zero byte, at the array end, or after nChr bytes; a negative nChr never
         ' reaches zero, so only the first two limits apply. Chr maps bytes above 127 through the
         ' system code page.
-        While iChr <= i AndAlso aByte(iChr) <> CByte(0) And nChr <> 0
+        While iChr <= i AndAlso aByte(iChr) <> 0 And nChr <> 0
             sData = sData & Chr(aByte(iChr))
             nChr -= 1
             iChr += 1

@@ -482,16 +482,14 @@ Partial Public Class ZalvoTor
                 If chkCustomAI_6.Text.StartsWith(s, StringComparison.OrdinalIgnoreCase) And chkCustomAI_6.Checked And chkCustomAI_6.Enabled Then dupCount += 1
 
                 If dupCount > 1 Then
-                    ' dupCount is reused to hold the message box result.
-                    dupCount = MsgBox("You have selected two or more sets of AI that essentially duplicate each other (variations of """ & s & """).  Some AI aircraft " & _
-                                      "may not park where expected. Continue with install?", MsgBoxStyle.YesNo)
                     ' Exit Function returns False, which cancels the install.
-                    If dupCount = MsgBoxResult.No Then Exit Function
+                    If MsgBox("You have selected two or more sets of AI that essentially duplicate each other (variations of """ & s & """).  Some AI aircraft " & _
+                              "may not park where expected. Continue with install?", MsgBoxStyle.YesNo) = MsgBoxResult.No Then Exit Function
                 End If
             Next
         End If
 
-        sStub2 = "" & vbCrLf & "  - to be updated"
+        sStub2 = vbCrLf & "  - to be updated"
         sStub1 = "Please confirm that " & AIRPORT & " "
         If rbNew.Checked Then
             sMsg = sStub1 & "(" & VERSION & ") for " & sVer_Name & " is to be installed in folder """ & tbPath_Install.Text & """"

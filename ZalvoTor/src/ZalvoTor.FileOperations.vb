@@ -151,9 +151,6 @@ Partial Public Class ZalvoTor
     Friend Sub MoveFolder(ByRef sFolder_Source As String, sFolder_Dest As String)
         ' Move a directory to a new path
         If Me.FolderExists(sFolder_Source, False) Then
-            ' Get the last element of the source folder
-            Dim sFolder_Shortname As String = GetLastPathElement(sFolder_Source)
-
             ' Move any subdirectories
             For Each sPath As String In My.Computer.FileSystem.GetDirectories(sFolder_Source, FileIO.SearchOption.SearchTopLevelOnly)
                 ' Each subfolder keeps its own name below the destination.

@@ -440,7 +440,6 @@ Public Partial Class ZalvoTor
                                "All installed textures are mipmapped. This may lead to a less-than-ideal display of certain items, in particluar, " &
                                "ground polys and static aircraft.  Would you like to remove mipmaps from some or all textures?", vbYesNo) = vbYes Then
 
-                        pProcess = Nothing
                         pProcess = New System.Diagnostics.Process
 
                         Try

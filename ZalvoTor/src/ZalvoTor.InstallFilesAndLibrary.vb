@@ -349,7 +349,7 @@ Partial Public Class ZalvoTor
                         ' The list file and the installer are kept while reading; the list is
                         ' deleted after the reader is closed.
                         If Not sText.Equals("Contents.txt", StringComparison.OrdinalIgnoreCase) And Not sText.Equals("Installer.exe", StringComparison.OrdinalIgnoreCase) Then
-                            DeleteFile("" & sFolder_Archive & "\" & sText)
+                            DeleteFile(sFolder_Archive & "\" & sText)
                         End If
                     ElseIf sText <> "" Then
                         DeleteFolder(sFolder_Archive & "\" & sText.Substring(0, (sText & "\").IndexOf("\")), False)
@@ -358,7 +358,7 @@ Partial Public Class ZalvoTor
                 textReader.Close()
                 textReader.Dispose()
 
-                DeleteFile("" & sFolder_Archive & "\Contents.txt")
+                DeleteFile(sFolder_Archive & "\Contents.txt")
             Catch ex As Exception
                 MsgBox("Unable to read file list (""Contents.txt"")" & " or to clear one or more temporary files." & ControlChars.CrLf & ControlChars.CrLf & _
                        ex.Message)

@@ -45,8 +45,7 @@ Partial Public Class ZalvoTor
         ' stored path is shown and returned unchanged, so clearing it forces a fresh search.
         If sPath_Install = "" Then
             sProduct = AIRPORT & " for " & sVer_Name
-            sPath_Temp = "Addon Scenery"
-            sPath_Temp = tbPath_FS.Text & "\" & sPath_Temp
+            sPath_Temp = tbPath_FS.Text & "\Addon Scenery"
             Try
                 If rbUpdate.Checked Then
                     Cursor = Cursors.WaitCursor
