@@ -8,7 +8,7 @@ Imports Ionic.Zip
 Public Partial Class ZalvoTor
     Inherits System.Windows.Forms.Form
 
-#Region "Shaded"
+#Region "Install steps"
 
     Sub InstallOptionalItems()
         Dim bInstall As Boolean
